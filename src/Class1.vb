@@ -4,10 +4,13 @@ Imports System.Windows.Forms
 
 Friend Module MTimeCheck
     Public Const PROGRAM_ID As String = "BTKIT0010100SWCK2010"
+    ' 1 while this add-in owns the licence-return and remaining-period menu items (SwAddin).
+    Public g_AddinMenuSW As Integer
 
     Private Declare Function sShowCountDownDialog Lib "btm64si.dll" (ByRef szProgramID As String, ByRef sMode As String) As Boolean
     Private Declare Function swRegularLicenseCheck2 Lib "btm64si.dll" (ByRef szProgramID As String) As Boolean
     Private Declare Function sEnviromentInitialize Lib "btm64si.dll" (ByRef szProgramID As String, ByRef szTrialOnly As String, ByRef szTarget As String, ByRef szUseDay As String) As Boolean
+    Private Declare Function sLicenseReturn Lib "btm64si.dll" (ByRef szProgramID As String) As Boolean
 
     Public ReadOnly DefautDate As Date = CType("2010/03/01", Date)
 
@@ -118,6 +121,31 @@ Friend Module MTimeCheck
         End Try
 
     End Function
+
+    ''' <summary>
+    ''' Shows the library's remaining-period dialog, as LicCheck's countdown step does.
+    ''' </summary>
+    Public Sub Lkcheck()
+        Dim szProgramID As String = PROGRAM_ID
+        Dim szTrialOnly As String = "0"
+        Try
+            If sShowCountDownDialog(szProgramID, szTrialOnly) Then Exit Sub
+        Catch ex As Exception
+        End Try
+        MsgBox("ライセンスの残期間が表示できません。", vbExclamation, "ＣＡＤ便利ツール")
+    End Sub
+
+    ''' <summary>
+    ''' Asks the library to return the licence of PROGRAM_ID.
+    ''' </summary>
+    Public Sub Henkyaku()
+        Dim szProgramID As String = PROGRAM_ID
+        Try
+            If sLicenseReturn(szProgramID) Then Exit Sub
+        Catch ex As Exception
+        End Try
+        MsgBox("ライセンスの返却ができません。", vbExclamation, "ＣＡＤ便利ツール")
+    End Sub
 
     Private Function NeedShowCountDown(ByVal lastCheckdate As Date) As Boolean
         ' Measures from midnight of the last showing, so any later calendar day gives Days >= 1.

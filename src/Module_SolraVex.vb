@@ -196,7 +196,7 @@ Module Module_SolraVex
             End If
         Finally
             If Not swline3 Is Nothing Then
-                Marshal.ReleaseComObject(swline3)
+                If Marshal.IsComObject(swline3) Then Marshal.ReleaseComObject(swline3)
                 swline3 = Nothing
             End If
 
@@ -205,19 +205,19 @@ Module Module_SolraVex
             If Not swSketchSegs Is Nothing Then
                 For i As Integer = 0 To swSketchSegs.Length - 1
                     If Not swSketchSegs(i) Is Nothing Then
-                        Marshal.ReleaseComObject(swSketchSegs(i))
+                        If Marshal.IsComObject(swSketchSegs(i)) Then Marshal.ReleaseComObject(swSketchSegs(i))
                         swSketchSegs(i) = Nothing
                     End If
                 Next
             End If
 
             If Not swSketchMgr Is Nothing Then
-                Marshal.ReleaseComObject(swSketchMgr)
+                If Marshal.IsComObject(swSketchMgr) Then Marshal.ReleaseComObject(swSketchMgr)
                 swSketchMgr = Nothing
             End If
 
             If Not swSelMgr Is Nothing Then
-                Marshal.ReleaseComObject(swSelMgr)
+                If Marshal.IsComObject(swSelMgr) Then Marshal.ReleaseComObject(swSelMgr)
                 swSelMgr = Nothing
             End If
 
@@ -1044,6 +1044,8 @@ Module Module_SolraVex
         If Not inpt Then
             Dim TempPT As Double
 
+            ' The ends are swapped in a copy, so the caller's lin1 stays as it was for the next call.
+            lin1 = New Point2Class With {.x1 = lin1.x1, .y1 = lin1.y1, .x2 = lin1.x2, .y2 = lin1.y2}
             TempPT = lin1.x1
             lin1.x1 = lin1.x2
             lin1.x2 = TempPT

@@ -261,7 +261,7 @@ Public Class SwAddin
         End If
 
         '■アドイン終了前のリリース処理
-        Runtime.InteropServices.Marshal.ReleaseComObject(iSwApp)
+        If Runtime.InteropServices.Marshal.IsComObject(iSwApp) Then Runtime.InteropServices.Marshal.ReleaseComObject(iSwApp)
         iSwApp = Nothing
 
         ' クリーンアップ
@@ -290,7 +290,7 @@ Public Class SwAddin
         Call CreateBisector(myModelDoc)
 
         '■アクティブドキュメントのリリース
-        Runtime.InteropServices.Marshal.ReleaseComObject(myModelDoc)
+        If Runtime.InteropServices.Marshal.IsComObject(myModelDoc) Then Runtime.InteropServices.Marshal.ReleaseComObject(myModelDoc)
         myModelDoc = Nothing
 
     End Sub
