@@ -63,11 +63,13 @@ Public Class SwAddin
 
             addinkey.SetValue("Description", SWattr.Description)
             addinkey.SetValue("Title", SWattr.Title)
+            addinkey.Close()
 
             keyname = "Software\SolidWorks\AddInsStartup\{" & t.GUID.ToString() & "}"
 
             addinkey = rk2.CreateSubKey(keyname)
             addinkey.SetValue(Nothing, SWattr.LoadAtStartup, RegistryValueKind.DWord)
+            addinkey.Close()
 
         Catch ex As NullReferenceException
             Console.WriteLine("There was a problem registering this dll: SWattr is null.\n " & ex.Message)
@@ -140,6 +142,7 @@ Public Class SwAddin
                 lastCheckTimeElapsed = CType(Format(My.Computer.Clock.LocalTime, "yyyy'/'MM'/'dd HH':'mm':'ss"), Date) - lastCheckdate
                 ' A second load within 30 seconds of the message is refused silently.
                 If lastCheckTimeElapsed.TotalSeconds >= 0.5 And lastCheckTimeElapsed.TotalSeconds <= 30 Then
+                    verRegkey.Close()
                     Return False
                 End If
             End If
@@ -155,10 +158,12 @@ Public Class SwAddin
             MsgBox(Msgtxt, vbExclamation, "ＣＡＤ便利ツール")
             If verRegkey Is Nothing = False Then
                 verRegkey.SetValue("99", Format(My.Computer.Clock.LocalTime, "yyyy'/'MM'/'dd HH':'mm':'ss"))
+                verRegkey.Close()
             Else
                 Dim btimeRegkey2 As RegistryKey
                 btimeRegkey2 = Registry.CurrentUser.CreateSubKey("Software\CKIT\" & PROGRAM_ID)
                 btimeRegkey2.SetValue("99", Format(My.Computer.Clock.LocalTime, "yyyy'/'MM'/'dd HH':'mm':'ss"))
+                btimeRegkey2.Close()
             End If
 
             Return False
@@ -228,6 +233,7 @@ Public Class SwAddin
                 End If
             End If
         End If
+        btimeRegkey.Close()
 
         Return True
     End Function
@@ -244,14 +250,14 @@ Public Class SwAddin
         If g_AddinMenuSW = 1 Then
             btimeRegkey = Registry.CurrentUser.OpenSubKey("Software\CKIT\" & PROGRAM_ID, True)
             m1 = CType(btimeRegkey.GetValue("06", ""), String)
+            btimeRegkey.Close()
 
 
             If m1 <> "" Then
-                ' Rechecked at unload; if the DLL is now present, this returns early without
-                ' removing the shared items.
+                ' Rechecked at unload; even if the DLL is now present, the items this add-in added
+                ' call back into it, so they are removed and the release below still runs.
                 If Dir(m1 & "\PririmexSWCKit.dll") <> "" Then
                     g_AddinMenuSW = 0
-                    Return True
                 End If
             End If
 
