@@ -139,6 +139,11 @@ Module Module_SolraVex
 
                 swSketchMgr = swModel.SketchManager
                 For i As Integer = 0 To bisevec.Length - 1
+                    ' The line of the previous pass is released before the next one is taken.
+                    If Not swline3 Is Nothing Then
+                        If Marshal.IsComObject(swline3) Then Marshal.ReleaseComObject(swline3)
+                        swline3 = Nothing
+                    End If
                     Try
 
                         ' z is 0 because all geometry here lies in the plane of the active sketch.
@@ -199,6 +204,11 @@ Module Module_SolraVex
                 If Marshal.IsComObject(swline3) Then Marshal.ReleaseComObject(swline3)
                 swline3 = Nothing
             End If
+
+            For i As Integer = 0 To 1
+                If Not selEndPT(i) Is Nothing AndAlso Marshal.IsComObject(selEndPT(i)) Then Marshal.ReleaseComObject(selEndPT(i))
+                If Not swSketchPoint(i) Is Nothing AndAlso Marshal.IsComObject(swSketchPoint(i)) Then Marshal.ReleaseComObject(swSketchPoint(i))
+            Next
 
             ' swSketchSegs was filled by GetSketchLines through ByRef, so its objects are released
             ' here even when GetSketchLines set an error.
