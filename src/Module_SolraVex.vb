@@ -28,7 +28,6 @@ Module Module_SolraVex
     Public Sub CreateBisector(swModel As ModelDoc2)
         Dim swSelMgr As SelectionMgr = Nothing
         Dim swSketchMgr As SketchManager = Nothing
-        Dim swSketchSegment As SketchSegment = Nothing
         Dim swline3 As SketchSegment = Nothing
 
         Dim swSketchSegs() As SketchSegment = Nothing
@@ -78,51 +77,46 @@ Module Module_SolraVex
                     swFeatLine = swFeatLines(li)
                     selEndPT(li) = swFeatLine.GetStartPoint2
                     swSketchPoint(li) = swFeatLine.GetEndPoint2
-                    swFeatLine = swSketchSegment
                 Next li
 
                 LeftLin = Nothing
                 RightLin = Nothing
                 bisevec = Nothing
 
-                Try
-                    Lin1.x1 = selEndPT(0).X
-                    Lin1.y1 = selEndPT(0).Y
-                    Lin1.x2 = swSketchPoint(0).X
-                    Lin1.y2 = swSketchPoint(0).Y
-                    Lin2.x1 = selEndPT(1).X
-                    Lin2.y1 = selEndPT(1).Y
-                    Lin2.x2 = swSketchPoint(1).X
-                    Lin2.y2 = swSketchPoint(1).Y
+                Lin1.x1 = selEndPT(0).X
+                Lin1.y1 = selEndPT(0).Y
+                Lin1.x2 = swSketchPoint(0).X
+                Lin1.y2 = swSketchPoint(0).Y
+                Lin2.x1 = selEndPT(1).X
+                Lin2.y1 = selEndPT(1).Y
+                Lin2.x2 = swSketchPoint(1).X
+                Lin2.y2 = swSketchPoint(1).Y
 
-                    'p1 =  lin1.x1 ,  lin1.y1
-                    'p2 =  lin1.x2 ,  lin1.y2
-                    'p3 =  lin2.x1 ,  lin2.y1
-                    'p4 =  lin2.x2 ,  lin2.y2
+                'p1 =  lin1.x1 ,  lin1.y1
+                'p2 =  lin1.x2 ,  lin1.y2
+                'p3 =  lin2.x1 ,  lin2.y1
+                'p4 =  lin2.x2 ,  lin2.y2
 
-                    LenChk_Lins = PresetLine(Lin1, Lin2, intp, retPatternNo)
+                LenChk_Lins = PresetLine(Lin1, Lin2, intp, retPatternNo)
 
-                    ' PresetLine returns Nothing only when both lines lie on one infinite line,
-                    ' where no angle exists.
-                    If LenChk_Lins Is Nothing Then
-                        MessageBox.Show("選択した2直線が同一直線上にあります！", DlgTitle, MessageBoxButtons.OK)
-                        Exit Sub
-                    End If
+                ' PresetLine returns Nothing only when both lines lie on one infinite line,
+                ' where no angle exists.
+                If LenChk_Lins Is Nothing Then
+                    MessageBox.Show("選択した2直線が同一直線上にあります！", DlgTitle, MessageBoxButtons.OK)
+                    Exit Sub
+                End If
 
 
-                    LeftLin = New Point2Class
-                    RightLin = New Point2Class
-                    LeftLin.x1 = LenChk_Lins(0).x1
-                    LeftLin.y1 = LenChk_Lins(0).y1
-                    LeftLin.x2 = LenChk_Lins(0).x2
-                    LeftLin.y2 = LenChk_Lins(0).y2
-                    RightLin.x1 = LenChk_Lins(1).x1
-                    RightLin.y1 = LenChk_Lins(1).y1
-                    RightLin.x2 = LenChk_Lins(1).x2
-                    RightLin.y2 = LenChk_Lins(1).y2
-                Finally
-
-                End Try
+                LeftLin = New Point2Class
+                RightLin = New Point2Class
+                LeftLin.x1 = LenChk_Lins(0).x1
+                LeftLin.y1 = LenChk_Lins(0).y1
+                LeftLin.x2 = LenChk_Lins(0).x2
+                LeftLin.y2 = LenChk_Lins(0).y2
+                RightLin.x1 = LenChk_Lins(1).x1
+                RightLin.y1 = LenChk_Lins(1).y1
+                RightLin.x2 = LenChk_Lins(1).x2
+                RightLin.y2 = LenChk_Lins(1).y2
 
                 ' intp and retPatternNo both come back from PresetLine, and intp is the vertex for
                 ' the angle-based patterns.
@@ -157,42 +151,40 @@ Module Module_SolraVex
                         MessageBox.Show("二等分線作成に失敗しました！", DlgTitle, MessageBoxButtons.OK)
                         Exit Sub
                     Else
-                        If Not swline3 Is Nothing Then
-                            Try
-                                ' The new line is made construction geometry first because a
-                                ' SolidWorks symmetric relation takes a centerline as its axis. It
-                                ' is turned back into a normal line once the relation exists.
-                                swline3.ConstructionGeometry = 1
-                            Catch ex
-                                MessageBox.Show("作図線に変更に失敗しました！", DlgTitle, MessageBoxButtons.OK)
-                                Exit Sub
-                            End Try
-                            Dim swSelData As SelectData = Nothing
-                            ' Selection order matters here. The new line is selected with Append
-                            ' False, which clears the user's selection, and then the two original
-                            ' segments are appended, so the relation sees the axis plus the pair.
-                            swline3.Select4(False, swSelData)
+                        Try
+                            ' The new line is made construction geometry first because a
+                            ' SolidWorks symmetric relation takes a centerline as its axis. It
+                            ' is turned back into a normal line once the relation exists.
+                            swline3.ConstructionGeometry = 1
+                        Catch ex
+                            MessageBox.Show("作図線に変更に失敗しました！", DlgTitle, MessageBoxButtons.OK)
+                            Exit Sub
+                        End Try
+                        Dim swSelData As SelectData = Nothing
+                        ' Selection order matters here. The new line is selected with Append
+                        ' False, which clears the user's selection, and then the two original
+                        ' segments are appended, so the relation sees the axis plus the pair.
+                        swline3.Select4(False, swSelData)
 
-                            swSketchSegs(0).Select4(True, swSelData)
-                            swSketchSegs(1).Select4(True, swSelData)
+                        swSketchSegs(0).Select4(True, swSelData)
+                        swSketchSegs(1).Select4(True, swSelData)
 
-                            Try
-                                ' A failed relation only shows a message and goes on, so the line
-                                ' is still turned back into normal geometry and the next bisector
-                                ' is still tried.
-                                swModel.SketchAddConstraints("sgSYMMETRIC")
+                        Try
+                            ' A failed relation only shows a message and goes on, so the line
+                            ' is still turned back into normal geometry and the next bisector
+                            ' is still tried.
+                            swModel.SketchAddConstraints("sgSYMMETRIC")
 
-                            Catch ex
-                                MessageBox.Show("対称拘束を付けるのに失敗しました！", DlgTitle, MessageBoxButtons.OK)
-                            End Try
+                        Catch ex
+                            MessageBox.Show("対称拘束を付けるのに失敗しました！", DlgTitle, MessageBoxButtons.OK)
+                        End Try
 
-                            Try
-                                swline3.ConstructionGeometry = 0
-                            Catch ex
-                                MessageBox.Show(ex.Message, DlgTitle, MessageBoxButtons.OK)
-                                Exit Sub
-                            End Try
-                        End If
+                        Try
+                            swline3.ConstructionGeometry = 0
+                        Catch ex
+                            MessageBox.Show(ex.Message, DlgTitle, MessageBoxButtons.OK)
+                            Exit Sub
+                        End Try
                     End If
                 Next
 
@@ -242,13 +234,8 @@ Module Module_SolraVex
     Public Function Getbisector(lin1 As Point2Class, lin2 As Point2Class, pa1 As Point3DClass, Pattern As Integer) As Point2Class()
 
 
-        Dim lin3 As New Point2Class
-        Dim lin4 As New Point2Class
-        Dim isinner As Boolean = False
         Dim lin5 As Point2Class = Nothing
 
-
-        isinner = False
         Dim lin5array() As Point2Class
 
         'Select bisector pattern
@@ -321,16 +308,10 @@ Module Module_SolraVex
                     NPTArrayCount += 1
                     ReDim Preserve NPTArray(NPTArrayCount)
                     NPTArray(NPTArrayCount) = SLine
-                    SLine = Nothing
-                    PTdic = Sqrt(Pow(NPTArray(NPTArrayCount).x1 - NPTArray(NPTArrayCount).x2, 2) + Pow(NPTArray(NPTArrayCount).y1 - NPTArray(NPTArrayCount).y2, 2))
                 Else
-
-                    Dim CPTArray As New Point2Class
-                    CPTArray = PTArray(pci)
                     NPTArrayCount += 1
                     ReDim Preserve NPTArray(NPTArrayCount)
                     NPTArray(NPTArrayCount) = PTArray(pci)
-                    CPTArray = Nothing
                 End If
             End If
         Next
@@ -352,10 +333,7 @@ Module Module_SolraVex
     ''' </summary>
     Public Function Getbisector_1(lin1 As Point2Class, lin2 As Point2Class, pa1 As Point3DClass) As Point2Class
 
-        Dim lin3 As New Point2Class
-        Dim lin4 As New Point2Class
         Dim vecCProduct As Double
-        Dim linNews() As Double
         Dim vecI As Double
         Dim vecJ As Double
         Dim vecA As Double
@@ -369,10 +347,6 @@ Module Module_SolraVex
         Dim linp2 As Point2Class
         Dim intp2 As Point3DClass = Nothing
         Dim bisc1 As Point2Class = Nothing
-        Dim bisec1() As Double
-
-        ReDim linNews(1)
-        ReDim bisec1(1)
 
         ' ----------------------------------------------------------
         vecA = lin1.x2 - pa1.x
@@ -385,10 +359,8 @@ Module Module_SolraVex
 
 
         Dim retParRAD As Double = LRAD / (L1 * L2)
-        Dim retParDegree As Double
 
         retParRAD = Acos(retParRAD)
-        retParDegree = retParRAD / PI * 180
 
 
         vecCProduct = GetCross_Product(vecA, vecB, vecI, vecJ)
@@ -399,11 +371,9 @@ Module Module_SolraVex
         ' the negative turn.
         If vecCProduct > 0 Then
             retParRAD = retParRAD * 0.5
-            retParDegree = retParRAD / PI * 180
 
         Else
             retParRAD = retParRAD * -0.5
-            retParDegree = retParRAD / PI * 180
 
 
         End If
@@ -449,31 +419,13 @@ Module Module_SolraVex
     Public Function Getbisector_2(lin1 As Point2Class, lin2 As Point2Class) As Point2Class
 
 
-        Dim lin3 As New Point2Class
-        Dim lin4 As New Point2Class
 
         Dim linPByLine() As Double
         Dim linPEByLine() As Double
         Dim bisc1 As Point2Class = Nothing
-        Dim Lin1Spt As New Point3DClass
-        Dim Lin1Ept As New Point3DClass
-        Dim Lin2SPT As New Point3DClass
-        Dim PerSPT As Point3DClass
-        Dim Lin2ToLin1Len As Double
-
 
         ReDim linPByLine(1)
         ReDim linPEByLine(1)
-
-        Lin1Spt.x = lin1.x1
-        Lin1Spt.y = lin1.y1
-        Lin1Ept.x = lin1.x2
-        Lin1Ept.y = lin1.y2
-        Lin2SPT.x = lin2.x1
-        Lin2SPT.y = lin2.y1
-
-        PerSPT = Perp_point(Lin2SPT, Lin1Spt, Lin1Ept)
-        Lin2ToLin1Len = Getdistance2D(Lin2SPT, PerSPT)
 
         linPByLine(0) = (lin1.x1 + lin2.x1) / 2
         linPByLine(1) = (lin1.y1 + lin2.y1) / 2
@@ -498,8 +450,6 @@ Module Module_SolraVex
     ''' </summary>
     Public Function Getbisector_4(lin1 As Point2Class, lin2 As Point2Class, pa1 As Point3DClass) As Point2Class
 
-        Dim lin3 As New Point2Class
-        Dim lin4 As New Point2Class
         Dim vecCProduct As Double
         Dim vecA As Double
         Dim vecB As Double
@@ -546,10 +496,7 @@ Module Module_SolraVex
         MODL2 = Sqrt(Pow(vecI, 2) + Pow(vecJ, 2))
         ' vecA, vecB keep lin2's start vector when it is longer, and otherwise take its end
         ' vector.
-        If MODL1 > MODL2 Then
-            vecA = vecA
-            vecB = vecB
-        Else
+        If Not (MODL1 > MODL2) Then
             vecA = vecI
             vecB = vecJ
         End If
@@ -562,18 +509,14 @@ Module Module_SolraVex
 
 
         Dim retParRAD As Double = LRAD / (L1 * L2)
-        Dim retParDegree As Double
 
         retParRAD = Acos(retParRAD)
-        retParDegree = retParRAD / PI * 180
         vecCProduct = GetCross_Product(vec0.x, vec0.y, vecA, vecB)
 
         If vecCProduct > 0 Then
             retParRAD = retParRAD * 0.5
-            retParDegree = retParRAD / PI * 180
         Else
             retParRAD = retParRAD * -0.5
-            retParDegree = retParRAD / PI * 180
 
         End If
 
@@ -669,8 +612,6 @@ Module Module_SolraVex
     ''' lin1's end to lin2's start.
     ''' </summary>
     Public Function Getbisector_61(lin1 As Point2Class, lin2 As Point2Class, pa1 As Point3DClass, Flag0 As Integer) As Point2Class
-        Dim lin3 As New Point2Class
-        Dim lin4 As New Point2Class
 
         Dim vecCProduct As Double
         Dim vecA As Double
@@ -690,9 +631,7 @@ Module Module_SolraVex
 
         Dim intp2 As Point3DClass = Nothing
         Dim linp4 As Point2Class = Nothing
-        Dim bisc() As Point2Class
 
-        ReDim bisc(1)
         ' ----------------------------------------------------------
         vecA = lin1.x2 - pa1.x
         vecB = lin1.y2 - pa1.y
@@ -704,10 +643,8 @@ Module Module_SolraVex
         L2 = Sqrt(Pow(vecI, 2) + Pow(vecJ, 2))
 
         Dim retParRAD As Double = LRAD / (L1 * L2)
-        Dim retParDegree As Double
 
         retParRAD = Acos(retParRAD)
-        retParDegree = retParRAD / PI * 180
 
         vecCProduct = GetCross_Product(vecA, vecB, vecI, vecJ)
 
@@ -717,24 +654,19 @@ Module Module_SolraVex
         If Flag0 = 1 Then
 
             retParRAD = PI - Acos(LRAD / (L1 * L2))
-            retParDegree = retParRAD / PI * 180
 
             If vecCProduct > 0 Then
                 retParRAD = retParRAD * 0.5
                 retParRAD = PI - retParRAD
-                retParDegree = retParRAD / PI * 180
             Else
                 retParRAD = retParRAD * -0.5
                 retParRAD = PI - retParRAD
-                retParDegree = retParRAD / PI * 180
             End If
         Else
             If vecCProduct > 0 Then
                 retParRAD = retParRAD * 0.5
-                retParDegree = retParRAD / PI * 180
             Else
                 retParRAD = retParRAD * -0.5
-                retParDegree = retParRAD / PI * 180
             End If
         End If
 
@@ -789,8 +721,6 @@ Module Module_SolraVex
     Public Function Getbisector_51(lin1 As Point2Class, lin2 As Point2Class, pa1 As Point3DClass, Flag0 As Integer) As Point2Class
 
 
-        Dim lin3 As New Point2Class
-        Dim lin4 As New Point2Class
 
         Dim vecCProduct As Double
         Dim vecA As Double
@@ -823,15 +753,12 @@ Module Module_SolraVex
         L2 = Sqrt(Pow(vecI, 2) + Pow(vecJ, 2))
 
         Dim retParRAD As Double = LRAD / (L1 * L2)
-        Dim retParDegree As Double
 
         retParRAD = Acos(retParRAD)
-        retParDegree = retParRAD / PI * 180
 
 
         If Flag0 = 1 Then
             retParRAD = PI - retParRAD
-            retParDegree = retParRAD / PI * 180
         End If
 
         vecCProduct = GetCross_Product(vecA, vecB, vecI, vecJ)
@@ -840,21 +767,17 @@ Module Module_SolraVex
             If vecCProduct > 0 Then
 
                 retParRAD = retParRAD * 0.5
-                retParDegree = retParRAD / PI * 180
             Else
 
                 retParRAD = retParRAD * -0.5
-                retParDegree = retParRAD / PI * 180
             End If
         Else
             ' The sign test is inverted for Flag0 1 so the turn goes toward lin2's reversed ray.
             ' With lin2 counter-clockwise of lin1, lin1's ray turns clockwise by (π − θ) / 2.
             If vecCProduct < 0 Then
                 retParRAD = retParRAD * 0.5
-                retParDegree = retParRAD / PI * 180
             Else
                 retParRAD = retParRAD * -0.5
-                retParDegree = retParRAD / PI * 180
             End If
 
         End If
@@ -864,8 +787,6 @@ Module Module_SolraVex
 
         TpX = ipX + pa1.x
         TpY = ipY + pa1.y
-
-        intp2 = New Point3DClass
 
         linp1 = New Point2Class
         linp1.x1 = pa1.x
@@ -908,13 +829,7 @@ Module Module_SolraVex
     ''' the end-point chord (Flag1 1).
     ''' </summary>
     Public Function Getbisector_30(lin1 As Point2Class, lin2 As Point2Class, pa1 As Point3DClass, Flag0 As Integer, Flag1 As Integer) As Point2Class
-        Dim Dim_Flag As Integer
-        Dim lin3 As New Point2Class
-        Dim lin4 As New Point2Class
-        Dim lin5 As Point2Class = Nothing
-        Dim lin6 As Point2Class = Nothing
-        Dim lin7 As Point2Class = Nothing
-
+        Dim lin1FarEnd As Integer
         Dim vecCProduct As Double
         Dim vecA As Double
         Dim vecB As Double
@@ -939,12 +854,8 @@ Module Module_SolraVex
         Dim linp4 As Point2Class = Nothing
         Dim linp5 As Point2Class = Nothing
         Dim inpt As Boolean
-        Dim bisc() As Point2Class
 
-
-        ReDim bisc(1)
         Dim retParRAD As Double
-        Dim retParDegree As Double
         ' ----------------------------------------------------------
         vecA = lin1.x1 - pa1.x
         vecB = lin1.y1 - pa1.y
@@ -952,16 +863,16 @@ Module Module_SolraVex
         vecI = lin1.x2 - pa1.x
         vecJ = lin1.y2 - pa1.y
         MODL2 = Sqrt(Pow(vecI, 2) + Pow(vecJ, 2))
-        ' Dim_Flag records which end of lin1 was taken, so that Flag0 1 can switch to the other
-        ' one.
+        ' lin1FarEnd records which end of lin1 was taken (1 start, 2 end), so that Flag0 1 can
+        ' switch to the other one.
         If MODL1 > MODL2 Then
             vec0.x = vecA
             vec0.y = vecB
-            Dim_Flag = 1
+            lin1FarEnd = 1
         Else
             vec0.x = vecI
             vec0.y = vecJ
-            Dim_Flag = 2
+            lin1FarEnd = 2
         End If
 
         vecA = lin2.x1 - pa1.x
@@ -970,10 +881,7 @@ Module Module_SolraVex
         vecI = lin2.x2 - pa1.x
         vecJ = lin2.y2 - pa1.y
         MODL2 = Sqrt(Pow(vecI, 2) + Pow(vecJ, 2))
-        If MODL1 > MODL2 Then
-            vecA = vecA
-            vecB = vecB
-        Else
+        If Not (MODL1 > MODL2) Then
             vecA = vecI
             vecB = vecJ
         End If
@@ -986,14 +894,13 @@ Module Module_SolraVex
 
         retParRAD = LRAD / (L1 * L2)
         retParRAD = Acos(retParRAD)
-        retParDegree = retParRAD / PI * 180
 
         ' With lin1's other end as the ray, the angle between the rays is π − θ when pa1 lies on
         ' lin1 between its ends.
         If Flag0 = 1 Then
             retParRAD = PI - retParRAD
 
-            If Dim_Flag = 1 Then
+            If lin1FarEnd = 1 Then
                 vec0.x = lin1.x2 - pa1.x
                 vec0.y = lin1.y2 - pa1.y
             Else
@@ -1002,7 +909,6 @@ Module Module_SolraVex
             End If
 
         End If
-        retParDegree = retParRAD / PI * 180
 
         vecCProduct = GetCross_Product(vec0.x, vec0.y, vecA, vecB)
 
@@ -1011,12 +917,10 @@ Module Module_SolraVex
 
             retParRAD = retParRAD * 0.5
 
-            retParDegree = retParRAD / PI * 180
         Else
 
             retParRAD = retParRAD * -0.5
 
-            retParDegree = retParRAD / PI * 180
 
         End If
 
@@ -1141,8 +1045,7 @@ Module Module_SolraVex
 
         Dim inpt As Boolean = IsInnerPT(intp, lin)
 
-        ' CInt(True) is −1 in Visual Basic, so a negative value means IsInnerPT returned True.
-        If CInt(inpt) < 0 Then
+        If inpt Then
             Return EPTs.EpPointIsSameSPorEP.IsInnerPoint
         Else
             Return EPTs.EpPointIsSameSPorEP.IsOutPoint
@@ -1164,7 +1067,6 @@ Module Module_SolraVex
         Dim vecD As New Point3DClass
 
         Dim parRAD As Double
-        vecB = New Point3DClass
 
         vecA.x = lin.x1 - intp.x
         vecA.y = lin.y1 - intp.y
@@ -1192,12 +1094,9 @@ Module Module_SolraVex
     ''' </summary>
     Public Function Interp_lin_lin2(lin1 As Point2Class, lin2 As Point2Class) As Point3DClass
 
-        Dim retint As Integer = 0
-
         Dim pn1 As Point3DClass = Interp_lin_lin(lin1, lin2)
 
         If pn1.retint = EPTs.EpInterpCode.IsSameLinCode Then
-            pn1.retint = EPTs.EpInterpCode.IsSameLinCode
             Return pn1
         End If
 
@@ -1451,7 +1350,6 @@ Module Module_SolraVex
 
         Dim CrossVec0 As Double
         Dim CrossVec1 As Double
-        Dim CrossVec2 As Double
         Dim vec1 As New Point3DClass
         Dim vec2 As New Point3DClass
         Dim vec3 As New Point3DClass
@@ -1462,12 +1360,8 @@ Module Module_SolraVex
         Dim st2 As New Point3DClass
         Dim en2 As New Point3DClass
 
-        Dim vecVsCh As Double
-        Dim linevecV As Double
 
 
-        Dim lin1 As New Point2Class
-        Dim lin4 As New Point2Class
 
         Dim preLyn As Point2Class()
         Dim intp2 As Boolean
@@ -1476,7 +1370,6 @@ Module Module_SolraVex
 
         Dim st1Vec As New Point3DClass
         Dim st2Vec As New Point3DClass
-        Dim st1VecRp As New Point3DClass
         Dim st2VecRp As New Point3DClass
         Dim IsDame As Boolean = False
 
@@ -1493,7 +1386,6 @@ Module Module_SolraVex
         Dim vrep As Point2Class
         Dim vec1VecLen As Double
         Dim vec2VecLen As Double
-        Dim vec2vec3 As New Point3DClass
         Dim vec3vec4 As Point3DClass
         Dim vec2vec3_Dot As Double
 
@@ -1525,7 +1417,6 @@ Module Module_SolraVex
         Else
             st1Vec = UnitVec(SubstVec(vec2, vec1))
             st2Vec = UnitVec(SubstVec(vec4, vec3))
-            st1VecRp = ReverseVec(st1Vec)
             st2VecRp = ReverseVec(st2Vec)
             'Check whether st1 and successor(st2 or st2_rep) is parallel.
             If IsSameVec(st1Vec, st2Vec) = True Or IsSameVec(st1Vec, st2VecRp) = True Then
@@ -1769,11 +1660,7 @@ Module Module_SolraVex
                 vec4N.y = vec4.y - Perpoint01.y
                 CrossVec0 = GetCross_Product(vec1N.x, vec1N.y, vec2N.x, vec2N.y)
                 CrossVec1 = GetCross_Product(vec1N.x, vec1N.y, vec3N.x, vec3N.y)
-                CrossVec2 = GetCross_Product(vec1N.x, vec1N.y, vec4N.x, vec4N.y)
 
-
-                vecVsCh = LengVec(vec3N)
-                linevecV = LengVec(vec4N)
 
                 ' vec2vec3_Dot equals t3 × (t3 − t4), where t3 and t4 are the positions of vec3
                 ' and vec4 along Line_2, measured from Perpoint01. It is negative only when vec3
@@ -1914,8 +1801,6 @@ Module Module_SolraVex
                 intp2 = IsInnerPT(intp, Line_1)
                 intp3 = IsInnerPT(intp, Line_2)
 
-                Perpoint01 = New Point3DClass
-                Perpoint02 = New Point3DClass
                 st1 = New Point3DClass
                 st2 = New Point3DClass
                 en1 = New Point3DClass
@@ -1946,7 +1831,6 @@ Module Module_SolraVex
                     ' that does not.
                     If intp2 = True Then
                         'vec2 or vec3 is inner
-                        vrep = New Point2Class
                         vrep = Linp2
                         Linp2 = Linp3
                         Linp3 = vrep
@@ -2094,7 +1978,6 @@ Module Module_SolraVex
         If GetSetting("SolraVex", "settings", "Debug", "") = "1" Then
 
 
-            Dim BisectorVecLen As Integer
             Dim ResultFD As String
             Dim twc As System.IO.StreamWriter
             Dim tex As Exception
