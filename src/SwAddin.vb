@@ -118,7 +118,6 @@ Public Class SwAddin
         Dim lastCheckdate As Date
         Dim matureDate As String
         Dim lastCheckTimeElapsed As TimeSpan
-        lastCheckdate = CType("2010/03/01", Date)
 
         '■イベント用コールバック情報をセット
         iSwApp.SetAddinCallbackInfo(0, Me, addinID)
@@ -181,15 +180,15 @@ Public Class SwAddin
         DlgTitle = "二等分線作成"
 
         ''SW上にアプリケーションが起動と共に表示される。
-        Dim ocx As String
+        Dim toolEntry As String
 
         Dim btimeRegkey As RegistryKey
         btimeRegkey = Registry.CurrentUser.OpenSubKey("Software\CKIT\" & PROGRAM_ID, True)
 
         ' LicCheck creates this key when it is missing, so it exists once LicCheck has passed.
-        ocx = CType(btimeRegkey.GetValue("28", ""), String)
+        toolEntry = CType(btimeRegkey.GetValue("28", ""), String)
 
-        If ocx <> "二等分線作成," & My.Application.Info.DirectoryPath & "\SolraVex.dll" Then
+        If toolEntry <> "二等分線作成," & My.Application.Info.DirectoryPath & "\SolraVex.dll" Then
             btimeRegkey.SetValue("28", "二等分線作成," & My.Application.Info.DirectoryPath & "\SolraVex.dll")
         End If
 
@@ -197,9 +196,9 @@ Public Class SwAddin
         ' DisconnectFromSW remove them.
         g_AddinMenuSW = 1
 
-        Dim m1 As String
+        Dim kitFolder As String
         Dim i As Integer
-        Dim m2
+        Dim kitMenus
         Dim MyMenuCount As Integer
 
         ' Another tool may already have added these items to the shared menu; adding them again
@@ -207,9 +206,9 @@ Public Class SwAddin
         MyMenuCount = iSwApp.Frame.GetSubMenuCount(swDocumentTypes_e.swDocNONE, "ｺﾚｸｼｮﾝｷｯﾄ")
 
         If MyMenuCount > 0 Then
-            m2 = iSwApp.Frame.GetSubMenus(swDocumentTypes_e.swDocNONE, "ｺﾚｸｼｮﾝｷｯﾄ")
+            kitMenus = iSwApp.Frame.GetSubMenus(swDocumentTypes_e.swDocNONE, "ｺﾚｸｼｮﾝｷｯﾄ")
             For i = 0 To MyMenuCount - 1
-                If m2(i) = "ライセンス返却" Then
+                If kitMenus(i) = "ライセンス返却" Then
                     g_AddinMenuSW = 0
                     Exit For
                 End If
@@ -217,14 +216,14 @@ Public Class SwAddin
         End If
 
         If g_AddinMenuSW = 1 Then
-            m1 = CType(btimeRegkey.GetValue("06", ""), String)
-            If m1 = "" Then
+            kitFolder = CType(btimeRegkey.GetValue("06", ""), String)
+            If kitFolder = "" Then
                 iSwApp.AddMenuItem3(0, addinID, "ライセンス返却@ｺﾚｸｼｮﾝｷｯﾄ", -1, "PririmexLHenkyaku", "", "コレクションキットツール", "")
                 iSwApp.AddMenuItem3(0, addinID, "残期間表示@ｺﾚｸｼｮﾝｷｯﾄ", -1, "PririmexLkcheck", "", "コレクションキットツール", "")
             Else
                 ' When PririmexSWCKit.dll is in the folder stored in "06", the items are left to
                 ' it.
-                If Dir(m1 & "\PririmexSWCKit.dll") = "" Then
+                If Dir(kitFolder & "\PririmexSWCKit.dll") = "" Then
                     iSwApp.AddMenuItem3(0, addinID, "ライセンス返却@ｺﾚｸｼｮﾝｷｯﾄ", -1, "PririmexLHenkyaku", "", "コレクションキットツール", "")
                     iSwApp.AddMenuItem3(0, addinID, "残期間表示@ｺﾚｸｼｮﾝｷｯﾄ", -1, "PririmexLkcheck", "", "コレクションキットツール", "")
                 Else
@@ -244,19 +243,19 @@ Public Class SwAddin
         iSwApp.RemoveMenu(swDocumentTypes_e.swDocDRAWING, "二等分線作成@ﾕｰﾃｨﾘﾃｨ", "")
 
 
-        Dim m1 As String
+        Dim kitFolder As String
         Dim btimeRegkey As RegistryKey
 
         If g_AddinMenuSW = 1 Then
             btimeRegkey = Registry.CurrentUser.OpenSubKey("Software\CKIT\" & PROGRAM_ID, True)
-            m1 = CType(btimeRegkey.GetValue("06", ""), String)
+            kitFolder = CType(btimeRegkey.GetValue("06", ""), String)
             btimeRegkey.Close()
 
 
-            If m1 <> "" Then
+            If kitFolder <> "" Then
                 ' Rechecked at unload; even if the DLL is now present, the items this add-in added
                 ' call back into it, so they are removed and the release below still runs.
-                If Dir(m1 & "\PririmexSWCKit.dll") <> "" Then
+                If Dir(kitFolder & "\PririmexSWCKit.dll") <> "" Then
                     g_AddinMenuSW = 0
                 End If
             End If
