@@ -1371,7 +1371,7 @@ Module Module_SolraVex
         Dim st1Vec As New Point3DClass
         Dim st2Vec As New Point3DClass
         Dim st2VecRp As New Point3DClass
-        Dim IsDame As Boolean = False
+        Dim IsParallel As Boolean = False
 
 
         Dim Perpoint01 As New Point3DClass
@@ -1420,7 +1420,7 @@ Module Module_SolraVex
             st2VecRp = ReverseVec(st2Vec)
             'Check whether st1 and successor(st2 or st2_rep) is parallel.
             If IsSameVec(st1Vec, st2Vec) = True Or IsSameVec(st1Vec, st2VecRp) = True Then
-                IsDame = True
+                IsParallel = True
             End If
 
             ' When the two lines share an end point, each is reordered so that both returned lines
@@ -1695,7 +1695,7 @@ Module Module_SolraVex
 
                         preLyn(0) = Linp2
                         preLyn(1) = Linp3
-                        If IsDame = True Then
+                        If IsParallel = True Then
                             Pattern = EPTs.EpPreSetLinePattern.IsBisectorIsBisector
                             Return preLyn
                         End If
@@ -1722,7 +1722,7 @@ Module Module_SolraVex
                         preLyn(0) = Linp2
                         preLyn(1) = Linp3
 
-                        If IsDame = True Then
+                        If IsParallel = True Then
                             Pattern = EPTs.EpPreSetLinePattern.IsBisectorIsBisector
                             Return preLyn
                         End If
@@ -1754,7 +1754,7 @@ Module Module_SolraVex
                     Pattern = EPTs.EpPreSetLinePattern.IsNASITADAKEYO
                     preLyn(0) = Linp2
                     preLyn(1) = Linp3
-                    If IsDame = True Then
+                    If IsParallel = True Then
                         Pattern = EPTs.EpPreSetLinePattern.IsBisectorIsBisector
                         Return preLyn
                     End If
@@ -1781,7 +1781,7 @@ Module Module_SolraVex
                     preLyn(0) = Linp2
                     preLyn(1) = Linp3
 
-                    If IsDame = True Then
+                    If IsParallel = True Then
                         Pattern = EPTs.EpPreSetLinePattern.IsBisectorIsBisector
                         Return preLyn
                     End If
